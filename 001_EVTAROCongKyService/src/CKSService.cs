@@ -8,6 +8,7 @@ using System;
 using System.Xml;
 using System.Text;
 using com.fts.ics.schemas.v1.xmldisg;
+using SignLog;
 
 namespace EVTARO.CongKyService
 {

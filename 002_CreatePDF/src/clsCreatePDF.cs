@@ -587,7 +587,7 @@ namespace CreatePDF
                 }
                 //Chuyen sang file PDF
                 // parse the HTML that you have read earlier:
-                List<IElement> seq = iTextSharp.text.html.simpleparser.HTMLWorker.ParseToList(new StringReader(sHMTLContent), null);
+                List<IElement> seq = iTextSharp.text.html.simpleparser.HtmlWorker.ParseToList(new StringReader(sHMTLContent), null);
                 foreach (var item in seq)
                 {
                     document.Add(item);
@@ -724,7 +724,7 @@ namespace CreatePDF
                 }
                 //Chuyen sang file PDF
                 // parse the HTML that you have read earlier:
-                List<IElement> seq = iTextSharp.text.html.simpleparser.HTMLWorker.ParseToList(new StringReader(sHMTLContent), null);
+                List<IElement> seq = iTextSharp.text.html.simpleparser.HtmlWorker.ParseToList(new StringReader(sHMTLContent), null);
                 foreach (var item in seq)
                 {
                     document.Add(item);
@@ -1035,7 +1035,7 @@ namespace CreatePDF
             try
             {
                 string sReulstAddFieldToHTML = AddFieldToContentHTML(writer, sFieldName, sFieldValue, sHTML);
-                List<IElement> seq = iTextSharp.text.html.simpleparser.HTMLWorker.ParseToList(new StringReader(sReulstAddFieldToHTML), null);
+                List<IElement> seq = iTextSharp.text.html.simpleparser.HtmlWorker.ParseToList(new StringReader(sReulstAddFieldToHTML), null);
 
                 foreach (var item in seq)
                 {
@@ -1469,8 +1469,8 @@ namespace CreatePDF
                         // total, three digits each. Headers shorter than 32 characters make
                         // Substring throw, and the outer catch then returns false.
                         strHeader = strHeader.Substring(0, 32) + soTrang + tongSotrang + (strHeader.Length >= 38 ? strHeader.Substring(38) : "");
-                        BarcodePDF417 p = new BarcodePDF417();
-                        p.Options = BarcodePDF417.PDF417_FIXED_RECTANGLE;
+                        BarcodePdf417 p = new BarcodePdf417();
+                        p.Options = BarcodePdf417.PDF417_FIXED_RECTANGLE;
                         // A fixed 32 by 7 rectangle keeps every barcode the same shape whatever
                         // the text length. This is why the text is cut into chunks no longer than
                         // maxBarCodeLength.
