@@ -89,6 +89,7 @@ namespace ESignLibrary
             using (Package package = Package.Open(stream, FileMode.Open, FileAccess.ReadWrite))
             {
                 XmlDocument manifest = new XmlDocument();
+                manifest.PreserveWhitespace = true;
                 XmlElement root = (XmlElement)manifest.AppendChild(manifest.CreateElement("PackageParts"));
                 using (SHA256 sha = SHA256.Create())
                 {

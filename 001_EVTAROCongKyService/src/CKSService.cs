@@ -414,8 +414,11 @@ namespace EVTARO.CongKyService
         {
             if (this.curentClient == null) return;
 
-            Common.objText.Text += Environment.NewLine + String.Format("{0:d/M/yyyy HH:mm:ss}", DateTime.Now) +
+            // Calls come on the host's own threads (Mono's WCF does not dispatch them through the
+            // window's synchronization context), so the line is handed to the window's thread.
+            string line = Environment.NewLine + String.Format("{0:d/M/yyyy HH:mm:ss}", DateTime.Now) +
                 " Xử lý dữ liệu [" + this.curentClient.NameClient + "] ";
+            Common.objText.BeginInvoke(new Action(() => Common.objText.Text += line));
         }
 
         public byte[] GetSubjectCommonCert()

@@ -46,8 +46,6 @@ namespace EVTARO.CongKyService
             store.Close();
             if (cboCert.Items.Count > 0) cboCert.SelectedIndex = 0;
 
-            // Opened on the window's thread, so that the service's calls come through its
-            // synchronization context and may write into the log.
             host = new ServiceHost(typeof(CKSService), new Uri("net.tcp://127.0.0.1:" + ConfigurationManager.AppSettings["Port"] + "/"));
             host.Open();
             txtLog.Text = String.Format("{0:d/M/yyyy HH:mm:ss}", DateTime.Now) + " " + host.Description.Endpoints[0].Address;
