@@ -1,0 +1,124 @@
+Imports System.IO
+Imports System.Text.RegularExpressions
+Imports System.Threading
+
+''' <summary>
+''' GarbeVik as the gateway calls it, with the test certificates that setup puts into CurrentUser\My.
+''' </summary>
+Public Class clsSignTests
+
+    Private Shared Function StoreCertificate() As X509Certificate2
+        Dim store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
+        store.Open(OpenFlags.ReadOnly)
+        Try
+            For Each cert As X509Certificate2 In store.Certificates
+                If cert.HasPrivateKey Then Return cert
+            Next
+        Finally
+            store.Close()
+        End Try
+        Throw New InvalidOperationException("no certificate with a key in CurrentUser\My: run setup.sh")
+    End Function
+
+    <Fact>
+    Public Sub Sign_GivesAPkcs7ThatVerifiesOnlyForTheSameText()
+        Dim signed As String = ""
+        Assert.True(clsSign.Sign("HEADER|DETAILS|SUMMARY", StoreCertificate(), signed))
+
+        Assert.True(clsSign.Verify_Sign("HEADER|DETAILS|SUMMARY", signed))
+        Assert.False(clsSign.Verify_Sign("HEADER|DETAILS|SUMMARX", signed))
+        For Each line As String In signed.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+            Assert.True(line.Length <= 76)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Sign_RefusesNoCertificateAndACertificateWhoseKeyIsNotInTheStore()
+        Dim signed As String = ""
+        Assert.False(clsSign.Sign("EDI", Nothing, signed))
+        Assert.Equal("Không có file cert", signed)
+
+        ' The same certificate under another serial number: the store holds no key for it.
+        Dim raw() As Byte = StoreCertificate().RawData
+        Dim serial() As Byte = StoreCertificate().GetSerialNumber()
+        Array.Reverse(serial)
+        Dim at As Integer = 0
+        While Not raw.Skip(at).Take(serial.Length).SequenceEqual(serial)
+            at += 1
+        End While
+        raw(at + serial.Length - 1) = raw(at + serial.Length - 1) Xor CByte(1)
+        Dim log As String = Path.Combine(Environment.CurrentDirectory, "GARBEVIKLOG.txt")
+        File.Delete(log)
+
+        Assert.False(clsSign.Sign("EDI", New X509Certificate2(raw), signed))
+        Assert.Contains("#Title: Sign_PKCS7", File.ReadAllText(log))
+    End Sub
+
+    <Fact>
+    Public Sub SignCongKyPhanTan_WrapsTheTextAndItsSignatureInTheBoundary()
+        Dim envelope As String = ""
+        Assert.True(New clsSign().SignCongKyPhanTan("HEADER|DETAILS", StoreCertificate(), envelope, "b0undary"))
+
+        Dim head As String = "--b0undary" & vbCrLf & "HEADER|DETAILS" & vbCrLf & "--b0undary" & vbCrLf &
+            "Content-Type: application/x-pkcs7-signature; name=""smime.p7s""" & vbCrLf &
+            "Content-Transfer-Encoding: base64" & vbCrLf &
+            "Content-Disposition: attachment; filename=""smime.p7s""" & vbCrLf & vbCrLf
+        Dim tail As String = vbCrLf & "--b0undary--" & vbCrLf & vbCrLf
+        Assert.StartsWith(head, envelope)
+        Assert.EndsWith(tail, envelope)
+        Dim pkcs7 As String = envelope.Substring(head.Length, envelope.Length - head.Length - tail.Length)
+        Assert.True(clsSign.Verify_Sign("HEADER|DETAILS", pkcs7))
+        Assert.Equal(envelope, New clsEDI_Parent().EDI_Envelop_Sign("HEADER|DETAILS", pkcs7, "b0undary"))
+
+        Assert.True(New clsSign().SignCongKyPhanTan("HEADER|DETAILS", StoreCertificate(), envelope))
+        Dim boundary As String = Regex.Match(envelope, "^--(----[0-9a-f]{32})\r\n").Groups(1).Value
+        Assert.Equal(36, boundary.Length)
+        Assert.EndsWith(vbCrLf & "--" & boundary & "--" & vbCrLf & vbCrLf, envelope)
+    End Sub
+
+    <Fact>
+    Public Sub EDI_Create_Field_PadsCutsAndAlignsByType()
+        Assert.Equal("ab   " & vbCrLf, EDI_Create_Field("ab", 5, EDI_Type.an))
+        Assert.Equal("abc" & vbCrLf, EDI_Create_Field("abcdef", 3, EDI_Type.an))
+        Assert.Equal("Hà" & New String(" "c, 12) & vbCrLf, EDI_Create_Field("Hà", 5, EDI_Type.v))
+        Assert.Equal("ABCDEFGHI" & vbCrLf, EDI_Create_Field("ABCDEFGHIJ", 3, EDI_Type.v))
+        Assert.Equal("   100" & vbCrLf, EDI_Create_Field("100.00", 6, EDI_Type.n))
+        Assert.Equal("   1.5" & vbCrLf, EDI_Create_Field("1.50", 6, EDI_Type.n))
+        Assert.Equal("1234" & vbCrLf, EDI_Create_Field("1234567", 4, EDI_Type.n))
+        Assert.Equal("  20261215" & vbCrLf, EDI_Create_Field("20261215", 10, EDI_Type.d))
+        Assert.Equal("20261215" & vbCrLf, EDI_Create_Field("20261215", 4, EDI_Type.d))
+    End Sub
+
+    <Fact>
+    Public Sub ChuanChuKyVNACCS_BreaksTheSignatureInto76CharacterLines()
+        Dim lines() As String = ChuanChuKyVNACCS(New String("A"c, 200)).Split(New String() {vbCrLf}, StringSplitOptions.None)
+
+        Assert.Equal(New Integer() {76, 76, 48, 0}, lines.Select(Function(l) l.Length).ToArray())
+        Assert.Equal(vbCrLf, ChuanChuKyVNACCS(""))
+    End Sub
+
+    ''' <summary>
+    ''' Shows the box and clicks one of its buttons from another thread, as a user would.
+    ''' </summary>
+    Private Shared Function Answer(style As Long, button As String) As Long
+        Dim clicker As New Thread(
+            Sub()
+                Dim box As Form = Nothing
+                While box Is Nothing
+                    Thread.Sleep(100)
+                    box = Application.OpenForms.OfType(Of frmMsgBox)().FirstOrDefault()
+                End While
+                box.Invoke(New Action(Sub() CType(box.Controls.Find(button, True)(0), Button).PerformClick()))
+            End Sub)
+        clicker.Start()
+        Answer = clsSign.MsgBox("Bạn có muốn ký tờ khai?", style)
+        clicker.Join()
+    End Function
+
+    <Fact>
+    Public Sub MsgBox_AnswersTheButtonThatIsClicked()
+        Assert.Equal(CLng(DialogResult.OK), Answer(0, "cmdOK"))
+        Assert.Equal(CLng(DialogResult.No), Answer(4, "cmdNo"))
+        Assert.Equal(CLng(DialogResult.Cancel), Answer(3, "cmdCancel"))
+    End Sub
+End Class
