@@ -10,20 +10,20 @@ namespace PdfMerge
     public static class clsPdfMerge
     {
         /// <summary>
-        /// Writes the sources' pages one after another into destination, which may be one of the
-        /// sources; false on failure.
+        /// Writes the sources' pages, and their form fields, one after another into destination,
+        /// which may be one of the sources; false on failure.
         /// </summary>
         public static bool MergeFiles(string destination, string[] sources)
         {
             try
             {
                 MemoryStream output = new MemoryStream();
-                PdfConcatenate concatenate = new PdfConcatenate(output);
+                PdfCopyFields copy = new PdfCopyFields(output);
                 foreach (string source in sources)
                 {
-                    concatenate.AddPages(new PdfReader(File.ReadAllBytes(source)));
+                    copy.AddDocument(new PdfReader(File.ReadAllBytes(source)));
                 }
-                concatenate.Close();
+                copy.Close();
                 File.WriteAllBytes(destination, output.ToArray());
                 return true;
             }

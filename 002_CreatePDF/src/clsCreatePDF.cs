@@ -141,6 +141,9 @@ namespace CreatePDF
             XmlNode nodeFileNeedCreate;
 
             Document document = new Document();
+            // iTextSharp.LGPLv2.Core leaves the output stream open when the document closes, so
+            // the stream is closed here before the file is read again.
+            FileStream pdfStream = null;
             try
             {
                 nodeFileNeedCreate = this.getNodeFileHTML(sId, sPathDatabase);
@@ -179,7 +182,8 @@ namespace CreatePDF
                     return sMsg;
                 }
 
-                PdfWriter writer = PdfWriter.GetInstance(document, new FileStream(sPathPDF, FileMode.Create));
+                pdfStream = new FileStream(sPathPDF, FileMode.Create);
+                PdfWriter writer = PdfWriter.GetInstance(document, pdfStream);
                 PageEventHelper clsPageEvent = new PageEventHelper();
                 writer.PageEvent = clsPageEvent;
                 document.Open();
@@ -278,8 +282,6 @@ namespace CreatePDF
                         newSPathPDF = sPDFFolder + "\\" + nodeFileNeedCreate.SelectSingleNode("xmlName").InnerText.Replace(".xml", ".pdf");
                         dataType = arrPath.Split('#');
                         arrType = outputPath.Split('#');
-                        // Invoice images start on the page after the last one of the declaration.
-                        pageNumberType = writer.PageNumber + 1;
                     }
                     catch (Exception ex)
                     {
@@ -346,10 +348,14 @@ namespace CreatePDF
                         CreateBarcode(sFilePDF1, maxBarCodeLength, writer.PageNumber - barCodeValues.Count, ref barCodeValues);
                     }
                 }
+                // Invoice images start on the page after the last one of the declaration and its
+                // appendices.
+                pageNumberType = writer.PageNumber + 1;
                 int count2 = document.PageNumber;
                 // The document must be closed before the barcode and image stamping below, because
                 // those steps reopen the written file with a PdfReader.
                 document.Close();
+                pdfStream.Close();
 
                 // Type G10;180 gets no barcodes.
                 if (!type.Equals("G10;180"))
@@ -436,6 +442,7 @@ namespace CreatePDF
                 {
                     document.Close();
                 }
+                if (pdfStream != null) pdfStream.Close();
                 document = null;
             }
         }
@@ -1262,7 +1269,7 @@ namespace CreatePDF
                 System.Xml.XmlNode rootNode = xmlDoc.SelectSingleNode("Envelope/Cells/Cell[@CellID ='D_40']");
                 if (rootNode != null)
                 {
-                    // Only a D_40 value of "1" turns the agent header off. A missing cell or an
+                    // A D_40 value other than "1" turns the agent header off. A missing cell or an
                     // unreadable file both turn it on.
                     return rootNode.Attributes["Value"].Value.Trim() == "1" ? true : false;
                 }
@@ -1327,10 +1334,10 @@ namespace CreatePDF
             }
             // With fewer chunks than pages, every page gets exactly one chunk and the chunk length
             // is shrunk so the data spreads over all pages. Example: 3 pages, 1000 data chars, 40
-            // header chars gives a limit of 1040/3 = 346.
+            // header chars gives chunks of 334 and a limit of 374.
             if (soHeader < soTrang)
             {
-                maxBarcodeLength = (lengthFile + lengthHeader) / soTrang;
+                maxBarcodeLength = (lengthFile + soTrang - 1) / soTrang + lengthHeader;
                 soHeader = soTrang;
             }
             else
@@ -1351,6 +1358,8 @@ namespace CreatePDF
             // Page numbers continue from the entries already in the list, so appendix barcodes are
             // numbered after those of the main declaration.
             int soTrangDaCo = barCodeValue.Count;
+            // Chunks are taken from the data one after another, over all pages.
+            int chunk = 0;
             for (int i = soTrangDaCo + 1; i <= soTrang + soTrangDaCo; i++)
             {
                 PDFBarCodeValue temp = new PDFBarCodeValue();
@@ -1363,11 +1372,10 @@ namespace CreatePDF
                     strValue = "";
                     for (int j = 0; j < maxBarcodeLength - lengthHeader; j++)
                     {
-                        // The stop test multiplies by maxBarcodeLength, while the index on the
-                        // next line multiplies by maxBarcodeLength minus the header length.
-                        if (((i + k - 1 - soTrangDaCo) * maxBarcodeLength + j) >= lengthFile) break;
-                        strValue += barCode[(i + k - 1 - soTrangDaCo) * (maxBarcodeLength - lengthHeader) + j];
+                        if ((chunk * (maxBarcodeLength - lengthHeader) + j) >= lengthFile) break;
+                        strValue += barCode[chunk * (maxBarcodeLength - lengthHeader) + j];
                     }
+                    chunk++;
                     BarCodeImage img = new BarCodeImage();
                     img.Value = strValue + "#";
                     // Only the first barcode of the whole list keeps the full header. Later ones
@@ -1430,7 +1438,8 @@ namespace CreatePDF
                 // Output goes to "temp.pdf" in the current working directory and is copied over
                 // the source afterwards. The source cannot be written while the reader has it
                 // open.
-                PdfStamper pdfStamper = new PdfStamper(reader, new FileStream("temp.pdf", FileMode.Create));
+                FileStream output = new FileStream("temp.pdf", FileMode.Create);
+                PdfStamper pdfStamper = new PdfStamper(reader, output);
                 int index = 1;
                 int total = 0;
                 for (int i = 0; i < barCodeValue.Count; i++)
@@ -1486,6 +1495,7 @@ namespace CreatePDF
                     cb.ClosePath();
                 }
                 pdfStamper.Close();
+                output.Close();
                 reader.Close();
 
                 File.Copy("temp.pdf", fileName, true);
@@ -1502,7 +1512,8 @@ namespace CreatePDF
             PdfReader reader = new PdfReader(fileName);
             try
             {
-                PdfStamper pdfStamper = new PdfStamper(reader, new FileStream("temp.pdf", FileMode.Create));
+                FileStream output = new FileStream("temp.pdf", FileMode.Create);
+                PdfStamper pdfStamper = new PdfStamper(reader, output);
 
                 // When the target page does not exist yet, a page titled with the invoice name is
                 // appended through "temp1.pdf" and the stamper is opened again on that copy.
@@ -1511,7 +1522,9 @@ namespace CreatePDF
                     AddNewPageWithText(fontPath, "temp1.pdf", fileName, tenHD);
                     reader = new PdfReader("temp1.pdf");
                     pdfStamper.Close();
-                    pdfStamper = new PdfStamper(reader, new FileStream("temp.pdf", FileMode.Create));
+                    output.Close();
+                    output = new FileStream("temp.pdf", FileMode.Create);
+                    pdfStamper = new PdfStamper(reader, output);
                 }
                 PdfContentByte cb = pdfStamper.GetOverContent(pageNumber);
                 float width = reader.GetPageSizeWithRotation(pageNumber).Width;
@@ -1549,6 +1562,7 @@ namespace CreatePDF
                 cb.ClosePath();
 
                 pdfStamper.Close();
+                output.Close();
                 reader.Close();
 
                 File.Copy("temp.pdf", fileName, true);
@@ -1567,7 +1581,8 @@ namespace CreatePDF
                 PdfReader reader = new PdfReader(sourceFiles);
                 int n = reader.NumberOfPages;
                 Document document = new Document(reader.GetPageSizeWithRotation(1));
-                PdfWriter writer = PdfWriter.GetInstance(document, new FileStream(destinationFile, FileMode.Create));
+                FileStream output = new FileStream(destinationFile, FileMode.Create);
+                PdfWriter writer = PdfWriter.GetInstance(document, output);
                 PageEventHelper clsPageEvent = new PageEventHelper();
                 writer.PageEvent = clsPageEvent;
                 document.Open();
@@ -1604,6 +1619,7 @@ namespace CreatePDF
                 document.Add(paragraph1);
                 document.Add(new Chunk());
                 document.Close();
+                output.Close();
             }
             catch (Exception e)
             {
