@@ -109,6 +109,20 @@ namespace CreatePDF.Tests
         }
 
         [Fact]
+        public void CreateFilePDF_AddsTheInvoicesOfG10_180WithoutBarcodes()
+        {
+            Edit("Database.xml", "//File/type", "180");
+            string path = "";
+
+            Assert.Equal("", pdf.CreateFilePDF("1", ref path));
+
+            PdfReader reader = new PdfReader(PdfPath);
+            Assert.Equal(4, reader.NumberOfPages);
+            Assert.Equal(1, Images(reader));
+            Assert.Contains("(Hoa don so 0000124)", AllText(reader));
+        }
+
+        [Fact]
         public void CreateFilePDF_PrintsLandscapeWithTheFieldsInTheForm()
         {
             Edit("Database.xml", "//File/typeIn", "1");
@@ -168,13 +182,20 @@ namespace CreatePDF.Tests
             string shown = null;
             Thread closer = new Thread(() =>
             {
-                Form box = null;
-                while (box == null)
+                // Reads the dialog until it shows the report, then closes it as a user would.
+                DateTime deadline = DateTime.Now.AddSeconds(30);
+                while (DateTime.Now < deadline)
                 {
                     Thread.Sleep(100);
-                    box = Application.OpenForms.OfType<GarbeVik.frmErrHandle>().FirstOrDefault();
+                    Form box = Application.OpenForms.OfType<GarbeVik.frmErrHandle>().FirstOrDefault();
+                    if (box == null) continue;
+                    shown = (string)box.Invoke(new Func<string>(() => box.Controls.Find("txtErrorDescription", true)[0].Text));
+                    if (shown.Contains("Lỗi trường gia hạn") || DateTime.Now.AddSeconds(1) > deadline)
+                    {
+                        box.Invoke(new Action(box.Close));
+                        return;
+                    }
                 }
-                box.Invoke(new Action(() => { shown = box.Controls.Find("txtErrorDescription", true)[0].Text; box.Close(); }));
             });
             closer.Start();
             string path = "x";

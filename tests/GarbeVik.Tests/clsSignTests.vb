@@ -103,12 +103,15 @@ Public Class clsSignTests
     Private Shared Function Answer(style As Long, button As String) As Long
         Dim clicker As New Thread(
             Sub()
+                ' Clicks once the box is on screen with the button showing.
                 Dim box As Form = Nothing
-                While box Is Nothing
+                Dim target As Button = Nothing
+                Do
                     Thread.Sleep(100)
                     box = Application.OpenForms.OfType(Of frmMsgBox)().FirstOrDefault()
-                End While
-                box.Invoke(New Action(Sub() CType(box.Controls.Find(button, True)(0), Button).PerformClick()))
+                    If box IsNot Nothing Then target = CType(box.Controls.Find(button, True)(0), Button)
+                Loop Until target IsNot Nothing AndAlso CBool(box.Invoke(New Func(Of Boolean)(Function() target.Visible)))
+                box.Invoke(New Action(AddressOf target.PerformClick))
             End Sub)
         clicker.Start()
         Answer = clsSign.MsgBox("Bạn có muốn ký tờ khai?", style)
