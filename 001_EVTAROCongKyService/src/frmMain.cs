@@ -48,7 +48,6 @@ namespace EVTARO.CongKyService
 
             host = new ServiceHost(typeof(CKSService), new Uri("net.tcp://127.0.0.1:" + ConfigurationManager.AppSettings["Port"] + "/"));
             host.Open();
-            txtLog.Text = String.Format("{0:d/M/yyyy HH:mm:ss}", DateTime.Now) + " " + host.Description.Endpoints[0].Address;
         }
 
         private void cboCert_SelectedIndexChanged(object sender, EventArgs e)
