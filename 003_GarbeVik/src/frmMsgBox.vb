@@ -23,6 +23,9 @@ Public Class frmMsgBox
         Dim MaxLeng As Long
         Dim i As Long, frmAppWidth As Long, frmAppHeight As Integer
         Dim arrMessage() As String
+        ' Mono keeps the outer size when the designer sets ControlBox and FormBorderStyle after
+        ' ClientSize, which cuts off the button row; the designed client area is set again here.
+        ClientSize = New System.Drawing.Size(306, 94)
         'Fill parameters received in form frmMsgBox into the message box
 
         lblMsg.Text = Message

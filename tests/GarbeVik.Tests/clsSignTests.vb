@@ -98,9 +98,12 @@ Public Class clsSignTests
     End Sub
 
     ''' <summary>
-    ''' Shows the box and clicks one of its buttons from another thread, as a user would.
+    ''' Shows the box and clicks one of its buttons from another thread, as a user would, once it
+    ''' has checked that the whole button lies in the box's client area. The message is short, as the
+    ''' box widens itself to fit its buttons only for messages of up to 15 characters.
     ''' </summary>
     Private Shared Function Answer(style As Long, button As String) As Long
+        Dim inside As Boolean
         Dim clicker As New Thread(
             Sub()
                 ' Clicks once the box is on screen with the button showing.
@@ -111,11 +114,14 @@ Public Class clsSignTests
                     box = Application.OpenForms.OfType(Of frmMsgBox)().FirstOrDefault()
                     If box IsNot Nothing Then target = CType(box.Controls.Find(button, True)(0), Button)
                 Loop Until target IsNot Nothing AndAlso CBool(box.Invoke(New Func(Of Boolean)(Function() target.Visible)))
+                inside = CBool(box.Invoke(New Func(Of Boolean)(
+                    Function() box.ClientRectangle.Contains(box.RectangleToClient(target.RectangleToScreen(target.ClientRectangle))))))
                 box.Invoke(New Action(AddressOf target.PerformClick))
             End Sub)
         clicker.Start()
-        Answer = clsSign.MsgBox("Bạn có muốn ký tờ khai?", style)
+        Answer = clsSign.MsgBox("Ký tờ khai?", style)
         clicker.Join()
+        Assert.True(inside, button & " lies outside the box's client area")
     End Function
 
     <Fact>
