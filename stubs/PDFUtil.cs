@@ -25,7 +25,8 @@ namespace EVTAROUtilC
         }
 
         /// <summary>
-        /// The PDF's signatures in the order they were made.
+        /// The PDF's signatures in the order they were made, each with its certificates from the
+        /// top of the chain down to the signer's, which comes last.
         /// </summary>
         public static PdfSignature[] GetSignaturesFromPdf(byte[] pdf)
         {
@@ -40,6 +41,7 @@ namespace EVTAROUtilC
                     Match mst = Regex.Match(cert.SubjectDN.ToString(), @"MST:([^,+]*)");
                     chain.Add(new PdfCertificate { DN_MST = mst.Success ? mst.Groups[1].Value.Trim() : "" });
                 }
+                chain.Reverse();
                 result.Add(new PdfSignature { Certificate = chain.ToArray() });
             }
             reader.Close();

@@ -12,6 +12,13 @@ using DocumentFormat.OpenXml.Packaging;
 using ESignLibrary;
 using iTextSharp.text;
 using iTextSharp.text.pdf;
+using Org.BouncyCastle.Asn1.X509;
+using Org.BouncyCastle.Crypto;
+using Org.BouncyCastle.Crypto.Generators;
+using Org.BouncyCastle.Crypto.Operators;
+using Org.BouncyCastle.Math;
+using Org.BouncyCastle.Security;
+using Org.BouncyCastle.X509;
 using Xunit;
 
 namespace CreatePDF.Tests
@@ -277,6 +284,31 @@ namespace CreatePDF.Tests
             Assert.Equal("", clsCreatePDF.GetMSTFromLastSignPdf(output.ToArray()));
             Assert.True(ESign.ETAXSign(cert, output.ToArray(), ref signed));
             Assert.Equal("0309876543", clsCreatePDF.GetMSTFromLastSignPdf(signed));
+
+            // A certificate that the test's own CA issued, signed with the CA in the signature's chain.
+            RsaKeyPairGenerator keys = new RsaKeyPairGenerator();
+            keys.Init(new KeyGenerationParameters(new SecureRandom(), 1024));
+            AsymmetricCipherKeyPair caKey = keys.GenerateKeyPair(), signerKey = keys.GenerateKeyPair();
+            Org.BouncyCastle.X509.X509Certificate ca = Issue("CN=Test CA, C=VN", caKey.Public, "CN=Test CA, C=VN", caKey.Private);
+            Org.BouncyCastle.X509.X509Certificate signer = Issue("CN=Cong ty TNHH Hoang Long, UID=MST:0108889990, C=VN", signerKey.Public, "CN=Test CA, C=VN", caKey.Private);
+            MemoryStream chained = new MemoryStream();
+            PdfStamper stamper = PdfStamper.CreateSignature(new PdfReader(output.ToArray()), chained, '\0');
+            stamper.SignatureAppearance.SetCrypto(signerKey.Private, new[] { signer, ca }, null, PdfSignatureAppearance.WincerSigned);
+            stamper.Close();
+
+            Assert.Equal("0108889990", clsCreatePDF.GetMSTFromLastSignPdf(chained.ToArray()));
+        }
+
+        private static Org.BouncyCastle.X509.X509Certificate Issue(string subject, AsymmetricKeyParameter key, string issuer, AsymmetricKeyParameter issuerKey)
+        {
+            X509V3CertificateGenerator generator = new X509V3CertificateGenerator();
+            generator.SetSerialNumber(BigInteger.ValueOf(DateTime.Now.Ticks));
+            generator.SetSubjectDN(new X509Name(subject));
+            generator.SetIssuerDN(new X509Name(issuer));
+            generator.SetNotBefore(DateTime.UtcNow.AddDays(-1));
+            generator.SetNotAfter(DateTime.UtcNow.AddYears(1));
+            generator.SetPublicKey(key);
+            return generator.Generate(new Asn1SignatureFactory("SHA256WithRSA", issuerKey));
         }
 
         [Fact]
