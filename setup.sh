@@ -14,7 +14,7 @@ fi
 # Mono's btls drops a private key whose D, DP, DQ or InverseQ is shorter than the key asks for
 # (HasPrivateKey is then false), so a key is made again until none of them is.
 full_key() {
-  openssl rsa -in "$1" -traditional -outform der 2>/dev/null | openssl asn1parse -inform der |
+  openssl rsa -in "$1" -traditional -outform der 2>/dev/null | openssl asn1parse -inform der 2>/dev/null |
     awk -F: '/INTEGER/ { v[++n] = length($NF) } END { exit !(v[4] == 512 && v[7] == 256 && v[8] == 256 && v[9] == 256) }'
 }
 
@@ -24,7 +24,7 @@ have=$(certmgr -list -c My 2>/dev/null || true)
 for entry in "A:0101234567" "B:0309876543"; do
   name=${entry%%:*}; mst=${entry#*:}
   case "$have" in *"MST:$mst"*) continue ;; esac
-  until [ -s "$dir/$name.key" ] && full_key "$dir/$name.key"; do
+  until full_key "$dir/$name.key"; do
     openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -keyout "$dir/$name.key" -out "$dir/$name.pem" \
       -subj "/CN=Security Test $name/UID=MST:$mst/C=VN" 2>/dev/null
   done
