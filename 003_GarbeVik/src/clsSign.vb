@@ -37,8 +37,10 @@ Public Class clsSign
 
         frmMsg.ShowDialog()
 
-        ' ResultMessage is read only after the modal dialog has closed.
-        Return frmMsg.ResultMessage
+        ' ResultMessage is read only after the modal dialog has closed; a modal form is not
+        ' disposed when it closes, so it is disposed here.
+        MsgBox = frmMsg.ResultMessage
+        frmMsg.Dispose()
 
     End Function
 

@@ -21,7 +21,7 @@ Public Class frmErrHandle
             Me.txtErrorDescription.Text = ""
             Me.txtErrorDescription.Text = title & vbNewLine & "===================================================" & vbNewLine
             If Not msgError = "" Then
-                Me.txtErrorDescription.Text = msgError & vbNewLine & "===================================================" & vbNewLine
+                Me.txtErrorDescription.Text = Me.txtErrorDescription.Text & msgError & vbNewLine & "===================================================" & vbNewLine
             End If
             Me.txtErrorDescription.Text = Me.txtErrorDescription.Text & ex.Message
             Me.txtErrorDescription.Text = Me.txtErrorDescription.Text & vbNewLine & "===================================================" & vbNewLine

@@ -31,7 +31,11 @@ Module mdEDI_Function
             ElseIf LengField(FieldValue) = (FieldLen * 3) Then
                 Output = FieldValue
             Else
-                Output = FieldValue.Substring(0, FieldLen * 3)
+                ' Cut to FieldLen * 3 characters, then further while multi-byte characters pass FieldLen * 3 bytes.
+                Output = FieldValue.Substring(0, Math.Min(FieldValue.Length, FieldLen * 3))
+                Do While LengField(Output) > (FieldLen * 3)
+                    Output = Output.Substring(0, Output.Length - 1)
+                Loop
             End If
         ElseIf FieldType = EDI_Type.n Then
             NumberTemp = format_EDI_Number(FieldValue)

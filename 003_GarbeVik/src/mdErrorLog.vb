@@ -45,6 +45,8 @@ Module mdErrorLog
         Catch Exp As Exception
             'Skip error
         Finally
+            ' A write that failed partway leaves the file open; it is closed so later entries can open it.
+            Try : objFStream2.Close() : Catch : End Try
             objFStream2 = Nothing
             objFStream1 = Nothing
             objFSInput = Nothing

@@ -9,7 +9,7 @@ Module mdSignPKCS7
 
     ''' <summary>
     ''' Returns True only if the Base64 PKCS#7 is a valid detached signature over the UTF-8 bytes of
-    ''' strData. Decode sits outside the Try, so bad Base64 or malformed data throws instead of
+    ''' strData by a certificate that chains to a trusted root. Decode sits outside the Try, so bad Base64 or malformed data throws instead of
     ''' returning False.
     ''' </summary>
     Public Function Verify_Sign_PKCS7(ByVal strData As String, ByVal PKCS7_Base64 As String) As Boolean
@@ -23,8 +23,8 @@ Module mdSignPKCS7
         SignPKCS7.Decode(byte_PKCS7)
 
         Try
-            ' Validate chu ky
-            SignPKCS7.CheckSignature(True)
+            ' Validate chu ky, and the signer's certificate chain and trust
+            SignPKCS7.CheckSignature(False)
             Return True
         Catch ex As Exception
             Return False

@@ -20,6 +20,25 @@ Public Class clsSignTests
         Throw New InvalidOperationException("no certificate with a key in CurrentUser\My: run setup.sh")
     End Function
 
+    ''' <summary>
+    ''' A detached PKCS#7 over "HEADER|DETAILS|SUMMARY", made with openssl by a self-made certificate
+    ''' that is in no trusted store.
+    ''' </summary>
+    Private Const SelfMadeSignature As String =
+        "MIIDnAYJKoZIhvcNAQcCoIIDjTCCA4kCAQExDTALBglghkgBZQMEAgEwCwYJKoZIhvcNAQcBoIICYjCCAl4wggHHoAMCAQICFBQu" &
+        "ekQjOBdjDGJJanl5RAoefBw8MA0GCSqGSIb3DQEBCwUAMEExEjAQBgNVBAMMCVNlbGYgTWFkZTEeMBwGCgmSJomT8ixkAQEMDk1T" &
+        "VDowMTAxMjM0NTY3MQswCQYDVQQGEwJWTjAeFw0yNjEyMTUyMDU1NTRaFw0zNjEyMTIyMDU1NTRaMEExEjAQBgNVBAMMCVNlbGYg" &
+        "TWFkZTEeMBwGCgmSJomT8ixkAQEMDk1TVDowMTAxMjM0NTY3MQswCQYDVQQGEwJWTjCBnzANBgkqhkiG9w0BAQEFAAOBjQAwgYkC" &
+        "gYEAx0ARY9p5ZXe8S2jQk4JQstjaJPNHu37R1VzgLk98yiML8plRe/WSvH0pDa9R5q/ToNdrk7PQCJr+XDYcAI23PWsuYpMLZuVb" &
+        "5MH9kKJCwNNLjWpwFRqI4YEzFXgOhT9J2KPzI0YyLTuxF8e1Bh4EH6k0SzBJklduNywa87vgTPUCAwEAAaNTMFEwHQYDVR0OBBYE" &
+        "FHpoQguSQYwO9yAsRKAgn6uvRrk2MB8GA1UdIwQYMBaAFHpoQguSQYwO9yAsRKAgn6uvRrk2MA8GA1UdEwEB/wQFMAMBAf8wDQYJ" &
+        "KoZIhvcNAQELBQADgYEAmxzjf627sdoRo9ZQDiBGTfAzkx9w0lW3bBinyFDg4I4oS56/eufpxq0QB7lHvsuk9lqiJVLOVloKFp0I" &
+        "wHcZewVDIJ2DfUX1/ekP+Na3gRQY5h81oGYZWOvCuz2Dq3hoUMNAAzXKETCkyzV0kCX2lNc/72h5kzzl1MHOO0U+aioxggEAMIH9" &
+        "AgEBMFkwQTESMBAGA1UEAwwJU2VsZiBNYWRlMR4wHAYKCZImiZPyLGQBAQwOTVNUOjAxMDEyMzQ1NjcxCzAJBgNVBAYTAlZOAhQU" &
+        "LnpEIzgXYwxiSWp5eUQKHnwcPDALBglghkgBZQMEAgEwDQYJKoZIhvcNAQEBBQAEgYCc2mHFYGYilI70oM4TWJBJ9L8XmM5mzCJa" &
+        "z7MzJxEXARQkIGTCtDHT3JosbI8inJuWKgyA287ErEHXJODHuX5jKmWRvdXfP/Sbjhb2uDGXX8UNRcdmdfnada+2VQ0tWzuo59XO" &
+        "YtU3EmSyt8y3t0DWREfO5IgUoMTGGRYIszzAEg=="
+
     <Fact>
     Public Sub Sign_GivesAPkcs7ThatVerifiesOnlyForTheSameText()
         Dim signed As String = ""
@@ -27,6 +46,7 @@ Public Class clsSignTests
 
         Assert.True(clsSign.Verify_Sign("HEADER|DETAILS|SUMMARY", signed))
         Assert.False(clsSign.Verify_Sign("HEADER|DETAILS|SUMMARX", signed))
+        Assert.False(clsSign.Verify_Sign("HEADER|DETAILS|SUMMARY", SelfMadeSignature))
         For Each line As String In signed.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
             Assert.True(line.Length <= 76)
         Next
@@ -82,6 +102,7 @@ Public Class clsSignTests
         Assert.Equal("abc" & vbCrLf, EDI_Create_Field("abcdef", 3, EDI_Type.an))
         Assert.Equal("Hà" & New String(" "c, 12) & vbCrLf, EDI_Create_Field("Hà", 5, EDI_Type.v))
         Assert.Equal("ABCDEFGHI" & vbCrLf, EDI_Create_Field("ABCDEFGHIJ", 3, EDI_Type.v))
+        Assert.Equal("ĐàĐà" & vbCrLf, EDI_Create_Field("ĐàĐàĐà", 3, EDI_Type.v))
         Assert.Equal("   100" & vbCrLf, EDI_Create_Field("100.00", 6, EDI_Type.n))
         Assert.Equal("   1.5" & vbCrLf, EDI_Create_Field("1.50", 6, EDI_Type.n))
         Assert.Equal("1234" & vbCrLf, EDI_Create_Field("1234567", 4, EDI_Type.n))
