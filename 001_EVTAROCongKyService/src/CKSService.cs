@@ -353,7 +353,7 @@ namespace EVTARO.CongKyService
                         break;
 
                     case "xls":
-                        path_File = System.Environment.CurrentDirectory + "\\temp.xls";
+                        path_File = System.Environment.CurrentDirectory + "\\temp" + Guid.NewGuid().ToString("N") + ".xls";
                         File.WriteAllBytes(path_File, data);
 
                         SignDocument.InitLicenseKey();
@@ -370,7 +370,7 @@ namespace EVTARO.CongKyService
                         break;
 
                     case "doc":
-                        path_File = System.Environment.CurrentDirectory + "\\temp.doc";
+                        path_File = System.Environment.CurrentDirectory + "\\temp" + Guid.NewGuid().ToString("N") + ".doc";
                         File.WriteAllBytes(path_File, data);
 
                         SignDocument.InitLicenseKey();
@@ -407,6 +407,11 @@ namespace EVTARO.CongKyService
                 kq.Code = "01";
                 kq.Content = ASCIIEncoding.Unicode.GetBytes(ex.Message);
                 return kq;
+            }
+            finally
+            {
+                // Each xls or doc call signs its own temporary copy, removed when the call ends.
+                if (path_File != null) File.Delete(path_File);
             }
         }
 
@@ -458,6 +463,7 @@ namespace EVTARO.CongKyService
                     case "pdf":
                         object pdfData = data;
                         EVTAROUtilC.PDFUtil.RemoveAllSignaturesFromPdf(ref pdfData);
+                        data = (byte[])pdfData;
                         isgned = ESign.ETAXSign(Common.Cert,data, ref data);
                         break;
 
@@ -466,7 +472,7 @@ namespace EVTARO.CongKyService
                         break;
 
                     case "xls":
-                        path_File = System.Environment.CurrentDirectory + "\\temp.xls";
+                        path_File = System.Environment.CurrentDirectory + "\\temp" + Guid.NewGuid().ToString("N") + ".xls";
                         File.WriteAllBytes(path_File, data);                       
                             SignDocument.InitLicenseKey();                         
 
@@ -481,7 +487,7 @@ namespace EVTARO.CongKyService
                         break;
 
                     case "doc":
-                        path_File = System.Environment.CurrentDirectory + "\\temp.doc";
+                        path_File = System.Environment.CurrentDirectory + "\\temp" + Guid.NewGuid().ToString("N") + ".doc";
                         File.WriteAllBytes(path_File, data);                  
                         SignDocument.InitLicenseKey(); 
                         signOffice2003 = new SignLib2003.SignDocument(Common.Cert);
@@ -525,6 +531,11 @@ namespace EVTARO.CongKyService
                 kq.Code = "01";
                 kq.Content = ASCIIEncoding.Unicode.GetBytes(ex.Message);
                 return kq;
+            }
+            finally
+            {
+                // Each xls or doc call signs its own temporary copy, removed when the call ends.
+                if (path_File != null) File.Delete(path_File);
             }
         }
     }

@@ -160,6 +160,7 @@ namespace Gateway.Tests
             KetQua xls = client.SignatureOffice(new byte[] { 1, 2, 3 }, "xls");
             Assert.Equal("01", xls.Code);
             Assert.Contains("licence key is missing", Message(xls));
+            Assert.Empty(Directory.GetFiles(Environment.CurrentDirectory, "temp*.xls"));
 
             KetQua pdf = client.SignatureOffice(Documents.Pdf(), "pdf");
             Assert.Equal("01", pdf.Code);
@@ -191,6 +192,10 @@ namespace Gateway.Tests
             KetQua pdf = client.SignatureEBH(Documents.Pdf(), "pdf", false, false, "VN");
             Assert.Equal("00", pdf.Code);
             Documents.VerifyPdf(pdf.Content);
+
+            KetQua signedAgain = client.SignatureEBH(pdf.Content, "pdf", false, false, "VN");
+            Assert.Equal("00", signedAgain.Code);
+            Documents.VerifyPdf(signedAgain.Content);
         }
 
         [Fact]
