@@ -373,11 +373,12 @@ namespace CreatePDF
                         {
                             // Each attachment's page is pageNumberType plus its index, so
                             // attachments are expected in page order. A failure shows a message
-                            // and returns an empty string, as success does.
+                            // and returns it, with no path saved.
                             if (!clsCreatePDF.AddImageMauHD(StartupPath + @"\times.ttf", newSPathPDF, pageNumberType + i, StartupPath + dataType[i], arrType[i]))
                             {
                                 ETASIgn.TVANClientXmlDBUtility.MsgBox("Lỗi chèn ảnh vào file pdf (FilePDF)");
-                                return ("");
+                                sPathSave = "";
+                                return ("Lỗi chèn ảnh vào file pdf (FilePDF)");
                             }
                         }
                         else
@@ -389,7 +390,8 @@ namespace CreatePDF
                             if (!clsPdfMerge.MergeFiles(newSPathPDF, arrT))
                             {
                                 ETASIgn.TVANClientXmlDBUtility.MsgBox("Lỗi trộn file pdf (FilePDF)");
-                                return ("");
+                                sPathSave = "";
+                                return ("Lỗi trộn file pdf (FilePDF)");
                             }
                         }
                     }
@@ -837,9 +839,9 @@ namespace CreatePDF
 
                 arrValue1 = sFieldName.Split(strSpecialCharacter);
                 arrValue2 = sFielValue.Split(strSpecialCharacter);
-                // Loops over the value count without a bound check on names. Values that contain
-                // '|' would move the pairing or run past the name array.
-                for (int i = 0; i < arrValue2.Length; i++)
+                // Loops over the values that have a name: a value that contains '|' moves the
+                // pairing and would otherwise run past the name array.
+                for (int i = 0; i < arrValue2.Length && i < arrValue1.Length; i++)
                 {
                         string strFind = "$" + arrValue1[i] + "$";
                         string strReplace;
@@ -1068,8 +1070,10 @@ namespace CreatePDF
         public XmlDocument loadXML(string sXmlPath)
         {
             XmlDocument xmlDoc = new XmlDocument();
-            FileStream fs = new FileStream(sXmlPath, FileMode.Open, FileAccess.Read);
-            xmlDoc.Load(fs);
+            using (FileStream fs = new FileStream(sXmlPath, FileMode.Open, FileAccess.Read))
+            {
+                xmlDoc.Load(fs);
+            }
             return xmlDoc;
         }
 
@@ -1520,9 +1524,10 @@ namespace CreatePDF
                 if (reader.NumberOfPages < pageNumber)
                 {
                     AddNewPageWithText(fontPath, "temp1.pdf", fileName, tenHD);
-                    reader = new PdfReader("temp1.pdf");
                     pdfStamper.Close();
                     output.Close();
+                    reader.Close();
+                    reader = new PdfReader("temp1.pdf");
                     output = new FileStream("temp.pdf", FileMode.Create);
                     pdfStamper = new PdfStamper(reader, output);
                 }
@@ -1575,13 +1580,14 @@ namespace CreatePDF
 
         public static void AddNewPageWithText(string fontPath, string destinationFile, string sourceFiles, string text)
         {
+            FileStream output = null;
             try
             {
 
                 PdfReader reader = new PdfReader(sourceFiles);
                 int n = reader.NumberOfPages;
                 Document document = new Document(reader.GetPageSizeWithRotation(1));
-                FileStream output = new FileStream(destinationFile, FileMode.Create);
+                output = new FileStream(destinationFile, FileMode.Create);
                 PdfWriter writer = PdfWriter.GetInstance(document, output);
                 PageEventHelper clsPageEvent = new PageEventHelper();
                 writer.PageEvent = clsPageEvent;
@@ -1625,6 +1631,12 @@ namespace CreatePDF
             {
                 System.Console.Error.WriteLine(e.Message);
                 System.Console.Error.WriteLine(e.StackTrace);
+                // The caller must not go on to open a missing or stale destination file.
+                throw;
+            }
+            finally
+            {
+                if (output != null) output.Close();
             }
 
         }
