@@ -21,20 +21,22 @@ full_key() {
 dir="$HOME/.security-test-certs"
 mkdir -p "$dir"
 have=$(certmgr -list -c My 2>/dev/null || true)
-trusted=$(certmgr -list -c Trust 2>/dev/null || true)
 for entry in "A:0101234567" "B:0309876543"; do
   name=${entry%%:*}; mst=${entry#*:}
-  case "$have" in *"MST:$mst"*) ;; *)
-    until full_key "$dir/$name.key"; do
-      openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -keyout "$dir/$name.key" -out "$dir/$name.pem" \
-        -subj "/CN=Security Test $name/UID=MST:$mst/C=VN" 2>/dev/null
-    done
-    openssl pkcs12 -export -inkey "$dir/$name.key" -in "$dir/$name.pem" -out "$dir/$name.pfx" -passout pass:test \
-      -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1
-    openssl x509 -in "$dir/$name.pem" -outform der -out "$dir/$name.cer"
-    certmgr -importKey -c -p test My "$dir/$name.pfx" >/dev/null
-    certmgr -add -c My "$dir/$name.cer" >/dev/null
-  esac
-  # Verify_Sign accepts only signers whose chain ends at a trusted root; each test certificate is its own root.
-  case "$trusted" in *"MST:$mst"*) ;; *) certmgr -add -c Trust "$dir/$name.cer" >/dev/null ;; esac
+  case "$have" in *"MST:$mst"*) continue ;; esac
+  until full_key "$dir/$name.key"; do
+    openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -keyout "$dir/$name.key" -out "$dir/$name.pem" \
+      -subj "/CN=Security Test $name/UID=MST:$mst/C=VN" 2>/dev/null
+  done
+  openssl pkcs12 -export -inkey "$dir/$name.key" -in "$dir/$name.pem" -out "$dir/$name.pfx" -passout pass:test \
+    -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1
+  openssl x509 -in "$dir/$name.pem" -outform der -out "$dir/$name.cer"
+  certmgr -importKey -c -p test My "$dir/$name.pfx" >/dev/null
+  certmgr -add -c My "$dir/$name.cer" >/dev/null
+done
+
+# Verify_Sign accepts only signers whose chain ends at a trusted root; each test certificate is its own root.
+trusted=$(certmgr -list -c Trust 2>/dev/null || true)
+for name in A B; do
+  case "$trusted" in *"CN=Security Test $name,"*) ;; *) certmgr -add -c Trust "$dir/$name.cer" >/dev/null ;; esac
 done

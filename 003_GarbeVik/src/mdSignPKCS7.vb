@@ -9,8 +9,8 @@ Module mdSignPKCS7
 
     ''' <summary>
     ''' Returns True only if the Base64 PKCS#7 is a valid detached signature over the UTF-8 bytes of
-    ''' strData by a certificate that chains to a trusted root. Decode sits outside the Try, so bad Base64 or malformed data throws instead of
-    ''' returning False.
+    ''' strData by a certificate that chains to a trusted root. Decode sits outside the Try, so bad
+    ''' Base64 or malformed data throws instead of returning False.
     ''' </summary>
     Public Function Verify_Sign_PKCS7(ByVal strData As String, ByVal PKCS7_Base64 As String) As Boolean
         Dim byte_strData() As Byte = System.Text.Encoding.UTF8.GetBytes(strData)
