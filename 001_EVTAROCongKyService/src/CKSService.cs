@@ -15,7 +15,7 @@ namespace EVTARO.CongKyService
     [ServiceBehavior(IncludeExceptionDetailInFaults = true)]
     public class CKSService : ICKSService
     {
-        private EVTARO.CKSServiceInterface.ClientConnect curentClient;
+        private EVTARO.CKSServiceInterface.ClientConnect currentClient;
         private string path_File;
         private Patient[] pat;
         private string mssLoi = "Ký không thành công";
@@ -41,7 +41,7 @@ namespace EVTARO.CongKyService
 
         public void SetCurrentClient(EVTARO.CKSServiceInterface.ClientConnect client)
         {
-            this.curentClient = client;
+            this.currentClient = client;
         }
 
 
@@ -137,7 +137,7 @@ namespace EVTARO.CongKyService
         }
 
 
-        public System.Security.Cryptography.X509Certificates.X509Certificate2 GetCertFormHashTable(string mst)
+        public System.Security.Cryptography.X509Certificates.X509Certificate2 GetCertFromHashTable(string mst)
         {
             foreach (System.Collections.DictionaryEntry entry in Common.listCer  )
             {
@@ -164,7 +164,7 @@ namespace EVTARO.CongKyService
                     xmlDoc.LoadXml(clearMessage);
 
                     mstNhn = xmlDoc["inv:invoice"]["inv:invoiceData"]["inv:sellerTaxCode"].InnerXml;
-                    Cert2 = GetCertFormHashTable(mstNhn);
+                    Cert2 = GetCertFromHashTable(mstNhn);
 
                     
                     if (Cert2 != null)
@@ -200,9 +200,9 @@ namespace EVTARO.CongKyService
             KetQua kq = new KetQua();
             try
             {
-                bool isgned = ESign.SignOfficeDocument(data, Common.Cert, ref data);
+                bool isSigned = ESign.SignOfficeDocument(data, Common.Cert, ref data);
 
-                if (isgned)
+                if (isSigned)
                 {
                     kq.Content = data;
                     kq.Code = "00";
@@ -229,16 +229,16 @@ namespace EVTARO.CongKyService
             KetQua kq = new KetQua();
             try
             {
-                bool isgned;
+                bool isSigned;
                 if (!withConfig)
                 {
-                    isgned = ESign.ETAXSign(Common.Cert, data, ref data);
+                    isSigned = ESign.ETAXSign(Common.Cert, data, ref data);
                 }
                 else
                 {
-                    isgned = ESign.ETAXSign_Config(Common.Cert, data, ref data);
+                    isSigned = ESign.ETAXSign_Config(Common.Cert, data, ref data);
                 }
-                if (isgned)
+                if (isSigned)
                 {
                     kq.Content = data;
                     kq.Code = "00";
@@ -267,9 +267,9 @@ namespace EVTARO.CongKyService
             KetQua kq = new KetQua();
             try
             {
-                bool isgned = ESign.SignXmlDocument(data, Common.Cert, ref data);
+                bool isSigned = ESign.SignXmlDocument(data, Common.Cert, ref data);
 
-                if (isgned)
+                if (isSigned)
                 {
                     kq.Content = data;
                     kq.Code = "00";
@@ -295,21 +295,21 @@ namespace EVTARO.CongKyService
         {
             
             ShowMessage(data);
-            bool isgned = true;
+            bool isSigned = true;
             KetQuaVelnonex kq = new KetQuaVelnonex();
             try
             {
                 if (onlySign)
                 {
-                    isgned = GarbeVik.clsSign.Sign(data, Common.Cert, ref data);
+                    isSigned = GarbeVik.clsSign.Sign(data, Common.Cert, ref data);
                 }
                 else
                 {
                     GarbeVik.clsSign sign = new GarbeVik.clsSign();
-                     isgned = sign.SignCongKyPhanTan(data, Common.Cert, ref data,boundary);
+                     isSigned = sign.SignCongKyPhanTan(data, Common.Cert, ref data,boundary);
                 }                
 
-                if (isgned)
+                if (isSigned)
                 {
                     kq.Code = "00";
                     kq.XmlContent = data;
@@ -338,7 +338,7 @@ namespace EVTARO.CongKyService
         public KetQua SignatureOffice(byte[] data, string type_file)
         {
             ShowMessage(data);
-            bool isgned = false;
+            bool isSigned = false;
             KetQua kq = new KetQua();
             try
             {
@@ -348,7 +348,7 @@ namespace EVTARO.CongKyService
                         break;
 
                     case "xlsx":
-                        isgned = ESign.SignOfficeDocument(data, Common.Cert, ref data);
+                        isSigned = ESign.SignOfficeDocument(data, Common.Cert, ref data);
 
                         break;
 
@@ -360,8 +360,8 @@ namespace EVTARO.CongKyService
 
 
                         signOffice2003 = new SignLib2003.SignDocument(Common.Cert);
-                        isgned = signOffice2003.Sign(path_File, true);
-                        if (isgned)
+                        isSigned = signOffice2003.Sign(path_File, true);
+                        if (isSigned)
                         {
 
                             data = File.ReadAllBytes(path_File);
@@ -376,21 +376,21 @@ namespace EVTARO.CongKyService
                         SignDocument.InitLicenseKey();
 
                         signOffice2003 = new SignLib2003.SignDocument(Common.Cert);
-                        isgned = signOffice2003.Sign(path_File, true);
-                        if (isgned)
+                        isSigned = signOffice2003.Sign(path_File, true);
+                        if (isSigned)
                         {
 
                             data = File.ReadAllBytes(path_File);
                         }
                         break;
                     case "docx":
-                        isgned = ESign.SignOfficeDocument(data, Common.Cert, ref data);
+                        isSigned = ESign.SignOfficeDocument(data, Common.Cert, ref data);
 
                         break;
                     default:
                         break;
                 }
-                if (isgned)
+                if (isSigned)
                 {
                     kq.Code = "00";
                     kq.Content = data;
@@ -417,12 +417,12 @@ namespace EVTARO.CongKyService
 
         private void ShowMessage(object data)
         {
-            if (this.curentClient == null) return;
+            if (this.currentClient == null) return;
 
             // Calls come on the host's own threads (Mono's WCF does not dispatch them through the
             // window's synchronization context), so the line is handed to the window's thread.
             string line = Environment.NewLine + String.Format("{0:d/M/yyyy HH:mm:ss}", DateTime.Now) +
-                " Xử lý dữ liệu [" + this.curentClient.NameClient + "] ";
+                " Xử lý dữ liệu [" + this.currentClient.NameClient + "] ";
             Common.objText.BeginInvoke(new Action(() => Common.objText.Text += line));
         }
 
@@ -435,7 +435,7 @@ namespace EVTARO.CongKyService
         }
         public KetQua SignatureEBH(byte[] data, string type_file,bool isGiayBN = false,bool isDK = false, string HeThongBHXH ="VN")
         {
-            bool isgned = false;
+            bool isSigned = false;
             KetQua kq = new KetQua();
             ShowMessage(data);
             try
@@ -443,10 +443,10 @@ namespace EVTARO.CongKyService
                 if (isDK)
                 {
                     if (HeThongBHXH == "VN")
-                        isgned = ESign.SignXmlDocument_BH(data, Common.Cert, "CKYDTU_DVI", "BHXH", ref data);
+                        isSigned = ESign.SignXmlDocument_BH(data, Common.Cert, "CKYDTU_DVI", "BHXH", ref data);
                     else 
-                        isgned = ESign.SignXmlDocument_BH_HN(data, Common.Cert, "CKyDTu", "Envelope", ref data);
-                    if (isgned)
+                        isSigned = ESign.SignXmlDocument_BH_HN(data, Common.Cert, "CKyDTu", "Envelope", ref data);
+                    if (isSigned)
                     {
                         kq.Code = "00";
                         kq.Content = data;
@@ -464,11 +464,11 @@ namespace EVTARO.CongKyService
                         object pdfData = data;
                         EVTAROUtilC.PDFUtil.RemoveAllSignaturesFromPdf(ref pdfData);
                         data = (byte[])pdfData;
-                        isgned = ESign.ETAXSign(Common.Cert,data, ref data);
+                        isSigned = ESign.ETAXSign(Common.Cert,data, ref data);
                         break;
 
                     case "xlsx":
-                        isgned = ESign.SignOfficeDocument(data, Common.Cert, ref data);
+                        isSigned = ESign.SignOfficeDocument(data, Common.Cert, ref data);
                         break;
 
                     case "xls":
@@ -477,8 +477,8 @@ namespace EVTARO.CongKyService
                             SignDocument.InitLicenseKey();                         
 
                         signOffice2003 = new SignLib2003.SignDocument(Common.Cert);
-                        isgned = signOffice2003.Sign(path_File, true);
-                        if (isgned)
+                        isSigned = signOffice2003.Sign(path_File, true);
+                        if (isSigned)
                         {
 
                             data = File.ReadAllBytes(path_File);
@@ -491,30 +491,30 @@ namespace EVTARO.CongKyService
                         File.WriteAllBytes(path_File, data);                  
                         SignDocument.InitLicenseKey(); 
                         signOffice2003 = new SignLib2003.SignDocument(Common.Cert);
-                        isgned = signOffice2003.Sign(path_File, true);
-                        if (isgned)
+                        isSigned = signOffice2003.Sign(path_File, true);
+                        if (isSigned)
                         {
 
                             data = File.ReadAllBytes(path_File);
                         }
                         break;
                     case "docx":
-                        isgned = ESign.SignOfficeDocument(data, Common.Cert, ref data);
+                        isSigned = ESign.SignOfficeDocument(data, Common.Cert, ref data);
 
                         break;
                     case "xml":
                         if (isGiayBN)
-                            isgned = ESign.SignXmlDocument_BH(data, Common.Cert, "CKyDTu","PhieuGNHS", ref data);
+                            isSigned = ESign.SignXmlDocument_BH(data, Common.Cert, "CKyDTu","PhieuGNHS", ref data);
                         else
                         {
                             if (HeThongBHXH == "VN")
-                                isgned = ESign.SignXmlDocument_BH(data, Common.Cert, "CKyDTu", "BaoHiemDienTu", ref data);
+                                isSigned = ESign.SignXmlDocument_BH(data, Common.Cert, "CKyDTu", "BaoHiemDienTu", ref data);
                         }
                         break;
                     default:
                         break;
                 }
-                if (isgned)
+                if (isSigned)
                 {
                     kq.Code = "00";
                     kq.Content = data;
