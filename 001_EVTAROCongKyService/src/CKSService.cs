@@ -211,14 +211,14 @@ namespace EVTARO.CongKyService
                 else
                 {
                     kq.Code = "01";
-                    kq.Content = ASCIIEncoding.Unicode.GetBytes(mssLoi);
+                    kq.Content = Encoding.Unicode.GetBytes(mssLoi);
                     return kq;
                 }
             }
             catch (Exception ex)
             {
                 kq.Code = "01";
-                kq.Content = ASCIIEncoding.Unicode.GetBytes(ex.Message);
+                kq.Content = Encoding.Unicode.GetBytes(ex.Message);
                 return kq;
             }
         }
@@ -248,14 +248,14 @@ namespace EVTARO.CongKyService
                 else
                 {
                     kq.Code = "01";
-                    kq.Content = ASCIIEncoding.Unicode.GetBytes(mssLoi);
+                    kq.Content = Encoding.Unicode.GetBytes(mssLoi);
                     return kq;
                 }
             }
             catch (Exception ex)
             {
                 kq.Code = "01";
-                kq.Content = ASCIIEncoding.Unicode.GetBytes(ex.Message);
+                kq.Content = Encoding.Unicode.GetBytes(ex.Message);
                 return kq;
             }
         }
@@ -279,14 +279,14 @@ namespace EVTARO.CongKyService
                 else
                 {
                     kq.Code = "01";
-                    kq.Content = ASCIIEncoding.Unicode.GetBytes(mssLoi);
+                    kq.Content = Encoding.Unicode.GetBytes(mssLoi);
                     return kq;
                 }
             }
             catch (Exception ex)
             {
                 kq.Code = "01";
-                kq.Content = ASCIIEncoding.Unicode.GetBytes(ex.Message);
+                kq.Content = Encoding.Unicode.GetBytes(ex.Message);
                 return kq;
             }
         }
@@ -398,14 +398,14 @@ namespace EVTARO.CongKyService
                 else
                 {
                     kq.Code = "01";
-                    kq.Content = ASCIIEncoding.Unicode.GetBytes(mssLoi);
+                    kq.Content = Encoding.Unicode.GetBytes(mssLoi);
                 }
                 return kq;
             }
             catch (Exception ex)
             {
                 kq.Code = "01";
-                kq.Content = ASCIIEncoding.Unicode.GetBytes(ex.Message);
+                kq.Content = Encoding.Unicode.GetBytes(ex.Message);
                 return kq;
             }
             finally
@@ -454,7 +454,7 @@ namespace EVTARO.CongKyService
                     else
                     {
                         kq.Code = "01";
-                        kq.Content = ASCIIEncoding.Unicode.GetBytes(mssLoi);
+                        kq.Content = Encoding.Unicode.GetBytes(mssLoi);
                     }
                     return kq;
                 }
@@ -522,14 +522,14 @@ namespace EVTARO.CongKyService
                 else
                 {
                     kq.Code = "01";
-                    kq.Content = ASCIIEncoding.Unicode.GetBytes(mssLoi);
+                    kq.Content = Encoding.Unicode.GetBytes(mssLoi);
                 }
                 return kq;
             }
             catch (Exception ex)
             {
                 kq.Code = "01";
-                kq.Content = ASCIIEncoding.Unicode.GetBytes(ex.Message);
+                kq.Content = Encoding.Unicode.GetBytes(ex.Message);
                 return kq;
             }
             finally
