@@ -464,7 +464,7 @@ namespace CreatePDF
             xmlDoc.Save(filePath);
         }
 
-        public void AddFielDocPDF(Document document, PdfWriter writer, string sXmlPath, string sHMTLContent)
+        public void AddFielDocPDF(Document document, PdfWriter writer, string sXmlPath, string sHTMLContent)
         {
             try
             {
@@ -511,12 +511,12 @@ namespace CreatePDF
                     Tableend = "<!--TABLE" + value + "_END-->";
                     position = 0;
 
-                    if (sHMTLContent.Contains(Tablebegin))
+                    if (sHTMLContent.Contains(Tablebegin))
                     {
                         isMultiRowTable = true;
                         // Takes the block from the TABLEn marker to the end of its _END marker.
                         // This block is copied once for each row.
-                        ReTablebegin = sHMTLContent.Substring(sHMTLContent.IndexOf(Tablebegin), sHMTLContent.IndexOf(Tableend) - sHMTLContent.IndexOf(Tablebegin) + Tableend.Length);
+                        ReTablebegin = sHTMLContent.Substring(sHTMLContent.IndexOf(Tablebegin), sHTMLContent.IndexOf(Tableend) - sHTMLContent.IndexOf(Tablebegin) + Tableend.Length);
 
                         sContent = "";
                         newContent = new StringBuilder();
@@ -581,22 +581,22 @@ namespace CreatePDF
                     if (isMultiRowTable)
                     {
                         sfirstContent = newContent.ToString();
-                        sHMTLContent = sHMTLContent.Replace(ReTablebegin, sfirstContent);
+                        sHTMLContent = sHTMLContent.Replace(ReTablebegin, sfirstContent);
                     }
                 }
                 if (nameHeader != "")
                 {
-                    sHMTLContent = AddFieldToContentHTML(writer, nameHeader, valueHeader, sHMTLContent);
+                    sHTMLContent = AddFieldToContentHTML(writer, nameHeader, valueHeader, sHTMLContent);
                 }
                 if (listFieldRowValue.Length > 0)
                 {
                     printstring2 = listFieldRowValue.ToString();
                     printstring1 = listFieldRow.ToString();
-                    sHMTLContent = AddFieldToContentHTML(writer, printstring1, printstring2, sHMTLContent);
+                    sHTMLContent = AddFieldToContentHTML(writer, printstring1, printstring2, sHTMLContent);
                 }
                 //Chuyen sang file PDF
                 // parse the HTML that you have read earlier:
-                List<IElement> seq = iTextSharp.text.html.simpleparser.HtmlWorker.ParseToList(new StringReader(sHMTLContent), null);
+                List<IElement> seq = iTextSharp.text.html.simpleparser.HtmlWorker.ParseToList(new StringReader(sHTMLContent), null);
                 foreach (var item in seq)
                 {
                     document.Add(item);
@@ -610,7 +610,7 @@ namespace CreatePDF
             }
         }
 
-        public void AddFielDocPDF(Document document, PdfWriter writer, string sXmlPath, string sHMTLContent, string typetokhai, string typephuluc, bool isPhuLuc)
+        public void AddFielDocPDF(Document document, PdfWriter writer, string sXmlPath, string sHTMLContent, string typetokhai, string typephuluc, bool isPhuLuc)
         {
             try
             {
@@ -657,10 +657,10 @@ namespace CreatePDF
                     Tableend = "<!--TABLE" + value + "_END-->";
                     position = 0;
 
-                    if (sHMTLContent.Contains(Tablebegin))
+                    if (sHTMLContent.Contains(Tablebegin))
                     {
                         isMultiRowTable = true;
-                        ReTablebegin = sHMTLContent.Substring(sHMTLContent.IndexOf(Tablebegin), sHMTLContent.IndexOf(Tableend) - sHMTLContent.IndexOf(Tablebegin) + Tableend.Length);
+                        ReTablebegin = sHTMLContent.Substring(sHTMLContent.IndexOf(Tablebegin), sHTMLContent.IndexOf(Tableend) - sHTMLContent.IndexOf(Tablebegin) + Tableend.Length);
 
                         sContent = "";
                         newContent = new StringBuilder();
@@ -718,22 +718,22 @@ namespace CreatePDF
                     if (isMultiRowTable)
                     {
                         sfirstContent = newContent.ToString();
-                        sHMTLContent = sHMTLContent.Replace(ReTablebegin, sfirstContent);
+                        sHTMLContent = sHTMLContent.Replace(ReTablebegin, sfirstContent);
                     }
                 }
                 if (nameHeader != "")
                 {
-                    sHMTLContent = AddFieldToContentHTML(writer, nameHeader, valueHeader, sHMTLContent, typetokhai, typephuluc, isPhuLuc);
+                    sHTMLContent = AddFieldToContentHTML(writer, nameHeader, valueHeader, sHTMLContent, typetokhai, typephuluc, isPhuLuc);
                 }
                 if (listFieldRowValue.Length > 0)
                 {
                     printstring2 = listFieldRowValue.ToString();
                     printstring1 = listFieldRow.ToString();
-                    sHMTLContent = AddFieldToContentHTML(writer, printstring1, printstring2, sHMTLContent, typetokhai, typephuluc, isPhuLuc);
+                    sHTMLContent = AddFieldToContentHTML(writer, printstring1, printstring2, sHTMLContent, typetokhai, typephuluc, isPhuLuc);
                 }
                 //Chuyen sang file PDF
                 // parse the HTML that you have read earlier:
-                List<IElement> seq = iTextSharp.text.html.simpleparser.HtmlWorker.ParseToList(new StringReader(sHMTLContent), null);
+                List<IElement> seq = iTextSharp.text.html.simpleparser.HtmlWorker.ParseToList(new StringReader(sHTMLContent), null);
                 foreach (var item in seq)
                 {
                     document.Add(item);
@@ -810,7 +810,7 @@ namespace CreatePDF
 
         }
 
-        public string AddFieldToContentHTML(PdfWriter writer, string sFieldName, string sFielValue, string scontentHTML, string typetokhai, string typephuluc, bool isPhuLuc)
+        public string AddFieldToContentHTML(PdfWriter writer, string sFieldName, string sFieldValue, string scontentHTML, string typetokhai, string typephuluc, bool isPhuLuc)
         {
             try
             {
@@ -838,7 +838,7 @@ namespace CreatePDF
                 }
 
                 arrValue1 = sFieldName.Split(strSpecialCharacter);
-                arrValue2 = sFielValue.Split(strSpecialCharacter);
+                arrValue2 = sFieldValue.Split(strSpecialCharacter);
                 // Loops over the values that have a name: a value that contains '|' moves the
                 // pairing and would otherwise run past the name array.
                 for (int i = 0; i < arrValue2.Length && i < arrValue1.Length; i++)
@@ -949,7 +949,7 @@ namespace CreatePDF
             return sFieldName;
         }
 
-        public string AddFieldToContentHTML(PdfWriter writer, string sFieldName, string sFielValue, string scontentHTML)
+        public string AddFieldToContentHTML(PdfWriter writer, string sFieldName, string sFieldValue, string scontentHTML)
         {
             try
             {
@@ -957,7 +957,7 @@ namespace CreatePDF
                 string[] arrValue1;
                 string[] arrValue2;
                 arrValue1 = sFieldName.Split(strSpecialCharacter);
-                arrValue2 = sFielValue.Split(strSpecialCharacter);
+                arrValue2 = sFieldValue.Split(strSpecialCharacter);
                 for (int i = 0; i < arrValue2.Length; i++)
                 {
                     // This version skips values that have no matching name and does no type
@@ -1043,8 +1043,8 @@ namespace CreatePDF
         {
             try
             {
-                string sReulstAddFieldToHTML = AddFieldToContentHTML(writer, sFieldName, sFieldValue, sHTML);
-                List<IElement> seq = iTextSharp.text.html.simpleparser.HtmlWorker.ParseToList(new StringReader(sReulstAddFieldToHTML), null);
+                string sResultAddFieldToHTML = AddFieldToContentHTML(writer, sFieldName, sFieldValue, sHTML);
+                List<IElement> seq = iTextSharp.text.html.simpleparser.HtmlWorker.ParseToList(new StringReader(sResultAddFieldToHTML), null);
 
                 foreach (var item in seq)
                 {
@@ -1540,26 +1540,26 @@ namespace CreatePDF
                 Image img = Image.GetInstance(pathIMG);
                 float tileWidth = img.ScaledWidth;
                 float tileHeight = img.ScaledHeight;
-                float scaleWidht = 100;
+                float scaleWidth = 100;
                 float scaleHeight = 100;
                 // The image is scaled by the smaller of two percentages so it fits inside the page
                 // minus 100 points on each axis. Example: a 1000-point-wide image on a 595-point
                 // page gives 100*495/1000, about 49.5%.
                 if (tileWidth >= widthNew)
                 {
-                    scaleWidht = 100 * widthNew / tileWidth;
+                    scaleWidth = 100 * widthNew / tileWidth;
                 }
                 if (tileHeight >= heightNew)
                 {
                     scaleHeight = 100 * heightNew / tileHeight;
                 }
-                if (scaleHeight < scaleWidht)
+                if (scaleHeight < scaleWidth)
                 {
                     img.ScalePercent(scaleHeight);
                 }
                 else
                 {
-                    img.ScalePercent(scaleWidht);
+                    img.ScalePercent(scaleWidth);
                 }
 
                 img.SetAbsolutePosition(cb.PdfDocument.PageSize.Left + 50, cb.PdfDocument.PageSize.Bottom + 50);
