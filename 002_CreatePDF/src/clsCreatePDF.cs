@@ -131,9 +131,7 @@ namespace CreatePDF
         }
         public string CreateFilePDF(string sId, ref string sPathSave)
         {
-            string sMsg = "";
-            sMsg = FilePDF(sId, ref sPathSave);
-            return sMsg;
+            return FilePDF(sId, ref sPathSave);
         }
         public string FilePDF(string sId, ref string sPathSave)
         {
@@ -259,7 +257,6 @@ namespace CreatePDF
                 //Tao File PDF
                 if (!checkFile(strXmlPath))
                 { sMsg = "Không tìm thấy File" + strXmlPath; return sMsg; }
-                int count = writer.PageNumber;
 
                 this.AddFielDocPDF(document, writer, strXmlPath, contentHTM, typephuluc, "", false);
                 List<PDFBarCodeValue> barCodeValues = new List<PDFBarCodeValue>();
@@ -351,7 +348,6 @@ namespace CreatePDF
                 // Invoice images start on the page after the last one of the declaration and its
                 // appendices.
                 pageNumberType = writer.PageNumber + 1;
-                int count2 = document.PageNumber;
                 // The document must be closed before the barcode and image stamping below, because
                 // those steps reopen the written file with a PdfReader.
                 document.Close();
@@ -453,9 +449,7 @@ namespace CreatePDF
         {
             XmlDocument xmlDoc = new System.Xml.XmlDocument();
             xmlDoc.Load(filePath);
-            XmlNode nodeEnvelope = null;
             System.Xml.XmlNode rootNode = xmlDoc.SelectSingleNode("/Envelope/Database");
-            nodeEnvelope = rootNode;
             // sId is placed straight into the XPath. If no File has that id, nNode is null and the
             // next line throws.
             XmlNode nNode = rootNode.SelectSingleNode("/Envelope/Database/Years/File[id ='" + sId + "']");
@@ -493,7 +487,6 @@ namespace CreatePDF
                 string Tableend = "";
                 StringBuilder newContent = new StringBuilder();
                 string sfirstContent = "";
-                string sContent = "";
                 string emptyChar = "";
                 // isMultiRowTable is never reset, so after one table with a template block every
                 // later table is treated as multi-row.
@@ -517,8 +510,6 @@ namespace CreatePDF
                         // Takes the block from the TABLEn marker to the end of its _END marker.
                         // This block is copied once for each row.
                         ReTablebegin = sHTMLContent.Substring(sHTMLContent.IndexOf(Tablebegin), sHTMLContent.IndexOf(Tableend) - sHTMLContent.IndexOf(Tablebegin) + Tableend.Length);
-
-                        sContent = "";
                         newContent = new StringBuilder();
                         newTablebegin = ReTablebegin;
                     }
@@ -639,7 +630,6 @@ namespace CreatePDF
                 string Tableend = "";
                 StringBuilder newContent = new StringBuilder();
                 string sfirstContent = "";
-                string sContent = "";
                 string emptyChar = "";
                 bool isMultiRowTable = false;
                 StringBuilder listFieldRow = new StringBuilder();
@@ -661,8 +651,6 @@ namespace CreatePDF
                     {
                         isMultiRowTable = true;
                         ReTablebegin = sHTMLContent.Substring(sHTMLContent.IndexOf(Tablebegin), sHTMLContent.IndexOf(Tableend) - sHTMLContent.IndexOf(Tablebegin) + Tableend.Length);
-
-                        sContent = "";
                         newContent = new StringBuilder();
                         newTablebegin = ReTablebegin;
                     }
@@ -814,7 +802,6 @@ namespace CreatePDF
         {
             try
             {
-                string sReturnValue = "";
                 string[] arrValue1;
                 string[] arrValue2;
                 List<HSoThueDTu> mDanhSachToKhai = DanhSachToKhai(typetokhai);
@@ -844,8 +831,6 @@ namespace CreatePDF
                 for (int i = 0; i < arrValue2.Length && i < arrValue1.Length; i++)
                 {
                         string strFind = "$" + arrValue1[i] + "$";
-                        string strReplace;
-                        string strX = arrValue1[i];
                         string strY = arrValue2[i];
                         // '~' is removed only from the text placed in the HTML. The PDF field
                         // keeps whatever is in arrValue2.
@@ -919,8 +904,7 @@ namespace CreatePDF
                         scontentHTML = AddDataFromXmlToHTML(scontentHTML, strFind, strY);
                 }
 
-                sReturnValue = scontentHTML;
-                return sReturnValue;
+                return scontentHTML;
             }
             catch (Exception ex)
             {
@@ -953,7 +937,6 @@ namespace CreatePDF
         {
             try
             {
-                string sReturnValue = "";
                 string[] arrValue1;
                 string[] arrValue2;
                 arrValue1 = sFieldName.Split(strSpecialCharacter);
@@ -965,9 +948,6 @@ namespace CreatePDF
                     if (i < arrValue1.Length)
                     {
                         string strFind = "$" + arrValue1[i] + "$";
-                        string strReplace;
-
-                        string strX = arrValue1[i];
                         string strY = arrValue2[i];
                         while (strY.Contains("~"))
                         {
@@ -1030,8 +1010,7 @@ namespace CreatePDF
                     }
                 }
 
-                sReturnValue = scontentHTML;
-                return sReturnValue;
+                return scontentHTML;
             }
             catch (Exception ex)
             {
@@ -1061,9 +1040,7 @@ namespace CreatePDF
         {
             XmlDocument xmlDoc = new System.Xml.XmlDocument();
             xmlDoc.Load(pathFile);
-            XmlNode nodeEnvelope = null;
             System.Xml.XmlNode rootNode = xmlDoc.SelectSingleNode("/Envelope/Database");
-            nodeEnvelope = rootNode;
             XmlNode nNode = rootNode.SelectSingleNode("/Envelope/Database/Years/File[id ='" + sId + "']");
             return nNode;
         }
@@ -1079,23 +1056,17 @@ namespace CreatePDF
 
         public XmlNodeList getNodeList(XmlDocument oXml, string sNodePath)
         {
-            XmlNodeList oXmlNodeList = null;
-            oXmlNodeList = oXml.SelectNodes(sNodePath);
-            return oXmlNodeList;
+            return oXml.SelectNodes(sNodePath);
         }
 
         public XmlNode getNode(XmlDocument oXml, string sNodePath)
         {
-            XmlNode oXmlNode = null;
-            oXmlNode = oXml.SelectSingleNode(sNodePath);
-            return oXmlNode;
+            return oXml.SelectSingleNode(sNodePath);
         }
 
         public XmlNode getNode(XmlNode sNode, string sNodePath)
         {
-            XmlNode oXmlNode = null;
-            oXmlNode = sNode.SelectSingleNode(sNodePath);
-            return oXmlNode;
+            return sNode.SelectSingleNode(sNodePath);
         }
         public string getContentFileHTML(string sFilePath)
         {
@@ -1137,26 +1108,20 @@ namespace CreatePDF
         }
         public string joinContentFileHTML(string sContentHTML, string sContentJoin, string sCharPlace)
         {
-            string sReturnValue = "";
             // Replaces every occurrence of the placeholder. An empty sContentJoin removes the
             // placeholder from the template.
-            sReturnValue = sContentHTML.Replace(sCharPlace, sContentJoin);
-            return sReturnValue;
+            return sContentHTML.Replace(sCharPlace, sContentJoin);
         }
 
         private string AddDataFromXmlToHTML(string strContent, string strFind, string strReplace)
         {
-            string sReturnValue = "";
-            sReturnValue = joinContentFileHTML(strContent, strReplace, strFind);
-            return sReturnValue;
+            return joinContentFileHTML(strContent, strReplace, strFind);
         }
         #endregion
         #region Method
         public string PathFolderPDF(string sMaSoThue, string sNam)
         {
-            string sReturnValue = "";
-            sReturnValue = StartupPath + (KhaiThu ? @"\DataDemo\" : @"\Data\") + sMaSoThue + @"\FilePDF\" + sNam;
-            return sReturnValue;
+            return StartupPath + (KhaiThu ? @"\DataDemo\" : @"\Data\") + sMaSoThue + @"\FilePDF\" + sNam;
         }
         public void createFolder(string sPath)
         {
@@ -1167,9 +1132,7 @@ namespace CreatePDF
         }
         public bool checkFile(string sPath)
         {
-            bool result = false;
-            result = File.Exists(sPath);
-            return result;
+            return File.Exists(sPath);
         }
         public static void InsertAPicture(string document, string fileName)
         {
@@ -1275,7 +1238,7 @@ namespace CreatePDF
                 {
                     // A D_40 value other than "1" turns the agent header off. A missing cell or an
                     // unreadable file both turn it on.
-                    return rootNode.Attributes["Value"].Value.Trim() == "1" ? true : false;
+                    return rootNode.Attributes["Value"].Value.Trim() == "1";
                 }
                 return true;
             }
