@@ -57,13 +57,13 @@ Public Class frmMsgBox
             Width = Width - Width / 2
             Panel1.Width = Panel1.Width - Panel1.Width / 2
             'Fit to button
-            If StyleMessage = 4 Then
+            If StyleMessage = vbYesNo Then
                 If Width < 220 Then
                     Width = 220
                     Panel1.Width = 220
                 End If
             End If
-            If StyleMessage = 3 Then
+            If StyleMessage = vbYesNoCancel Then
                 If Me.Width < 320 Then
                     Me.Width = 320
                     Panel1.Width = 320
@@ -95,11 +95,11 @@ Public Class frmMsgBox
         End If
 
         'Display the buttons and the icons based on Style Message
-        If StyleMessage = 0 Then
+        If StyleMessage = vbOKOnly Then
             Pic_info.Visible = True
             cmdOK.Visible = True
             cmdOK.Left = (Panel1.Width - cmdOK.Width) / 2
-        ElseIf StyleMessage = 4 Then
+        ElseIf StyleMessage = vbYesNo Then
             Pic_Question.Visible = True
             cmdYes.Visible = True
             cmdNo.Visible = True
@@ -109,7 +109,7 @@ Public Class frmMsgBox
             cmdYes.Left = (Panel1.Width - cmdYes.Width * 2) / 2
             cmdNo.Left = cmdYes.Left + cmdYes.Width + 7
 
-        ElseIf StyleMessage = 3 Then
+        ElseIf StyleMessage = vbYesNoCancel Then
             Pic_Question.Visible = True
             cmdYes.Visible = True
             cmdNo.Visible = True
@@ -150,16 +150,16 @@ Public Class frmMsgBox
     Private Sub SetDefaultCommand()
         Select Case StyleMessage
             'OK Only
-            Case 0
+            Case vbOKOnly
                 Me.AcceptButton = cmdOK
                 cmdOK.Focus()
 
                 'YesNo
-            Case 4
-                If DefaultCommand = 0 Then
+            Case vbYesNo
+                If DefaultCommand = vbDefaultButton1 Then
                     Me.AcceptButton = cmdYes
                     cmdYes.Focus()
-                ElseIf DefaultCommand = 256 Then
+                ElseIf DefaultCommand = vbDefaultButton2 Then
                     Me.AcceptButton = cmdNo
                     cmdNo.Focus()
                 Else
@@ -168,14 +168,14 @@ Public Class frmMsgBox
                 End If
 
                 'Yes No Cancel
-            Case 3
-                If DefaultCommand = 0 Then
+            Case vbYesNoCancel
+                If DefaultCommand = vbDefaultButton1 Then
                     Me.AcceptButton = cmdYes
                     cmdYes.Focus()
-                ElseIf DefaultCommand = 256 Then
+                ElseIf DefaultCommand = vbDefaultButton2 Then
                     Me.AcceptButton = cmdNo
                     cmdNo.Focus()
-                ElseIf DefaultCommand = 512 Then
+                ElseIf DefaultCommand = vbDefaultButton3 Then
                     Me.AcceptButton = cmdCancel
                     cmdCancel.Focus()
                 Else
