@@ -15,10 +15,7 @@ Public Class clsSign
     ''' <param name="strDataOut">string base64 chuoi PKCS7 </param>
     Public Shared Function Sign(ByVal strData As String, ByVal Certificate As System.Security.Cryptography.X509Certificates.X509Certificate2, ByRef strDataOut As String) As Boolean
 
-        Dim ret As Boolean
-        ret = Sign_PKCS7(strData, Certificate, strDataOut)
-
-        Return ret
+        Return Sign_PKCS7(strData, Certificate, strDataOut)
 
     End Function
 
@@ -89,17 +86,13 @@ Public Class clsSign
     ''' <param name="sign_PKCS7_Base64">chuoi PKCS7</param>
     ''' <param name="boundary_split">chuoi boundary dung de Envelop EDI va signPKCS7</param>
     Function EDI_Envelop_Sign(ByVal strEDI As String, ByVal sign_PKCS7_Base64 As String, ByVal boundary_split As String) As String
-        Dim strReturn As String
-
         Dim multiPartSign As String = createMultiPart_PKCS7(sign_PKCS7_Base64, boundary_split)
 
         ' Layout is the opening boundary, then the EDI text, then the signature part, which ends
         ' with the closing boundary.
-        strReturn = "--" + boundary_split + vbNewLine + _
+        Return "--" + boundary_split + vbNewLine + _
                      strEDI + vbNewLine + _
                     multiPartSign
-
-        Return strReturn
     End Function
 
     Function createMultiPart_PKCS7(ByVal strPKCS7_Base64 As String, ByVal Boundary_Split As String) As String

@@ -62,8 +62,7 @@ Module mdEDI_Function
     ''' Counts UTF-8 bytes, not characters.
     ''' </summary>
     Public Function LengField(ByVal fieldValue As String) As Long
-        Dim TotalByte As Long = Encoding.UTF8.GetByteCount(fieldValue)
-        Return TotalByte
+        Return Encoding.UTF8.GetByteCount(fieldValue)
     End Function
     Public Function format_EDI_Number(ByVal myValue As String) As String
         ' A value starting with "." has an index of 0 and is returned unchanged.

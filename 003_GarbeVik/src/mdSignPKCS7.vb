@@ -38,9 +38,6 @@ Module mdSignPKCS7
     Public Function Sign_PKCS7(ByVal strData As String, ByVal Certificate As X509Certificate2, ByRef strDataOut As String) As Boolean
         Dim strSignature As String
         Dim selectedSignature As Byte()
-        Dim mess As String = "Danh sách chữ ký số"
-        Dim caption As String = "Danh sách chữ ký số"
-        Dim success As Boolean = False
         Try
             If Certificate Is Nothing Then
                 Sign_PKCS7 = False
