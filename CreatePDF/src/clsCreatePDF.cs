@@ -1588,7 +1588,6 @@ namespace CreatePDF
                 document.Add(paragraph1);
                 document.Add(new Chunk());
                 document.Close();
-                output.Close();
             }
             catch (Exception e)
             {
